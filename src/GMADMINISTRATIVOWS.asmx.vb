@@ -15,7 +15,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarProductos() As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -41,7 +41,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarClientes() As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -69,7 +69,7 @@ Public Class GMADMINISTRATIVOWS
     Public Function RecibirProducto(ByVal Numero As String, ByVal Referencia As String, ByVal Cantidad As Double, ByVal Mes As String) As Integer
         Dim sSql As String = "Update pedidosp2_2000 SET cantidad2= cantidad2 + @cantidadllega, cantidad3 = cantidad3 + @cantidadllega WHERE numero=@numero AND referencia=@referencia"
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
             Dim dll As New CapaNegocio.DetallesOrdenesCompras
@@ -80,7 +80,7 @@ Public Class GMADMINISTRATIVOWS
                 Trans.Confirmar()
                 Return 0
             End If
-            Using cn As New Data.SqlClient.SqlConnection("Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;")
+            Using cn As New Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("GM62").ConnectionString)
                 Dim cm As New Data.SqlClient.SqlCommand(sSql, cn)
                 cm.Parameters.AddWithValue("numero", Numero)
                 cm.Parameters.AddWithValue("referencia", Referencia)
@@ -104,13 +104,13 @@ Public Class GMADMINISTRATIVOWS
     <WebMethod()> _
     Public Function RecibirProductoPedido(ByVal Numero As String, ByVal Referencia As String, ByVal Cantidad As Double, ByVal Mes As String) As Integer
         Dim sSql As String = "Update pedidosc2_2000 SET cantidad2= cantidad2 + @cantidad , cantidad3 = cantidad3 + @cantidad, anulado=0  WHERE numero=@numero AND referencia=@referencia"
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim dll As New CapaNegocio.DetallesPedidosClientes
         dll.CargarDetalleLinea(Numero, Referencia)
         If dll.Cantidad = dll.Cantidad3 Then
             Return 1
         End If
-        Using cn As New Data.SqlClient.SqlConnection("Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;")
+        Using cn As New Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("GM62").ConnectionString)
             Dim cm As New Data.SqlClient.SqlCommand(sSql, cn)
             cm.Parameters.AddWithValue("cantidad", Cantidad)
             cm.Parameters.AddWithValue("numero", Numero)
@@ -133,7 +133,7 @@ Public Class GMADMINISTRATIVOWS
         'Creamos una tranacción , la cual la iniciamos
         'antes de iniciar el proceso de insercion
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         'Dentro de un try/Catch
         Try
@@ -216,7 +216,7 @@ Public Class GMADMINISTRATIVOWS
         Dim Diferencia As Decimal
         Dim movimiento As New CapaNegocio.Movimientos
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
             Dim producto As New CapaNegocio.Productos
@@ -375,7 +375,7 @@ Public Class GMADMINISTRATIVOWS
         Dim Referencia As String
         Dim Cantidad As Double
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
             Dim salidaEspecial As New CapaNegocio.TrasladosBodegas
@@ -473,7 +473,7 @@ Public Class GMADMINISTRATIVOWS
         Dim Referencia As String
         Dim Cantidad As Double
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
             Dim salidaEspecial As New CapaNegocio.SalidasEspeciales
@@ -565,7 +565,7 @@ Public Class GMADMINISTRATIVOWS
         Dim Referencia As String
         Dim Cantidad As Double
         Dim Trans As New CapaNegocio.Transacciones
-        Conectar.Conexion = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
             Dim entredaEspecial As New CapaNegocio.EntradasEspeciales
@@ -657,7 +657,7 @@ Public Class GMADMINISTRATIVOWS
     <WebMethod()> _
     Public Function RecibirMovimientoPicking(ByVal Bodega As String, ByVal Referencia As String, ByVal Cantidad As Double, ByVal Mes As String) As Integer
         Dim sSql As String = "Update TBLMOVIMIENTOS SET VENTAS=VENTAS - @CANTIDAD WHERE BODEGA=@BODEGA AND REFERENCIA=@REFERENCIA AND MES=@MES "
-        Using cn As New Data.SqlClient.SqlConnection("Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;")
+        Using cn As New Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("GM62").ConnectionString)
             Dim cm As New Data.SqlClient.SqlCommand(sSql, cn)
             cm.Parameters.AddWithValue("BODEGA", Bodega)
             cm.Parameters.AddWithValue("REFERENCIA", Referencia)
@@ -676,7 +676,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarProveedores() As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -702,7 +702,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarPedidos() As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -728,7 +728,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarDetallesPedido(ByVal Numero As String) As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -755,7 +755,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
     Public Function CargarOrdenesCompra() As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
@@ -781,7 +781,7 @@ Public Class GMADMINISTRATIVOWS
     End Function
     <WebMethod()> _
      Public Function CargarDetallesOrdenCompra(ByVal Numero As String) As String
-        Dim sConexion As String = "Data Source=SERVER\SQLEXPRESS; Database=GM62; User Id=sa             ; password=<password>           ;"
+        Dim sConexion As String = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Dim cn As New Data.SqlClient.SqlConnection()
         cn.ConnectionString = sConexion
         cn.Open()
