@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 export GM62_DB="$(mktemp -d)/GM62.db"
 dotnet build tests -nologo -v q
 bash start.sh & servicios=$!
-trap 'kill $servicios 2>/dev/null; wait $servicios' EXIT
+trap 'estado=$?; kill $servicios 2>/dev/null; wait $servicios || true; exit $estado' EXIT
 until curl -sf -o /dev/null http://127.0.0.1:8080/GMADMINISTRATIVOWS.asmx; do
     kill -0 $servicios 2>/dev/null || exit 1
     sleep 1
