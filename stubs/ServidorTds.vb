@@ -179,12 +179,13 @@ Class Sesion
     'Comenzar, confirmar o deshacer la transacción de esta conexión
     Private Sub Transaccion(r As BinaryReader, w As BinaryWriter)
         r.BaseStream.Position = r.ReadInt32()
+        Dim solicitud As UShort = r.ReadUInt16()
+        If solicitud = 5 Then transacciones += 1
         Dim descriptor As Byte() = Bytes(BitConverter.GetBytes(transacciones))
-        Select Case r.ReadUInt16()
+        Select Case solicitud
             Case 5
-                transacciones += 1
                 tx = db.BeginTransaction(deferred:=True)
-                Cambio(w, 8, Bytes(BitConverter.GetBytes(transacciones)), {0})
+                Cambio(w, 8, descriptor, {0})
             Case 7
                 tx.Commit()
                 tx = Nothing
