@@ -28,6 +28,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLPRODUCTOSN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -54,6 +55,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -99,6 +101,7 @@ Public Class GMADMINISTRATIVOWS
             End Using
         Catch ex As Exception
             Trans.Cancelar()
+            Return 5
         End Try
     End Function
     <WebMethod()> _
@@ -689,6 +692,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -715,6 +719,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -742,6 +747,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -768,6 +774,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
@@ -795,6 +802,7 @@ Public Class GMADMINISTRATIVOWS
         adapter.SelectCommand = com
         Dim ds As New DataSet()
         adapter.Fill(ds, "TBLCLIENTESN")
+        cn.Close()
         If ds Is Nothing Then
             Return Me.ToString
         Else
