@@ -261,8 +261,6 @@ Public Class GMADMINISTRATIVOWS
                     .Zona = "-"
                     .InsertarEncabezado()
                 End With
-                Referencia = Referencia
-                Mes = Mes
                 With DetallesSal
                     .Numero = Numero
                     .Referencia = Referencia
@@ -639,7 +637,6 @@ Public Class GMADMINISTRATIVOWS
             Return 1
         Catch ex As Exception
             Trans.Cancelar()
-            Dim oo As String = ex.ToString
             Return 5
         End Try
     End Function
