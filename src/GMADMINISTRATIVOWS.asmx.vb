@@ -33,7 +33,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -60,7 +60,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -694,7 +694,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -721,7 +721,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -749,7 +749,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -776,7 +776,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
@@ -804,7 +804,7 @@ Public Class GMADMINISTRATIVOWS
             Return Me.ToString
         Else
             Dim documentoXml As New System.Xml.XmlDocument
-            documentoXml.LoadXml(ds.GetXml().ToString())
+            documentoXml.LoadXml(ds.GetXml())
             Dim output As New System.IO.StringWriter
             Dim xw As New System.Xml.XmlTextWriter(output)
             documentoXml.WriteTo(xw)
