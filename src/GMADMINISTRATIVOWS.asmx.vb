@@ -234,8 +234,8 @@ Public Class GMADMINISTRATIVOWS
                 Dim salidaEspecial As New CapaNegocio.SalidasEspeciales
                 Dim DetallesSal As New CapaNegocio.DetallesSalidasEspeciales
                 Dim movimientoSalida As New CapaNegocio.Movimientos
-                Dim cosnsecutivo As New CapaNegocio.Consecutivos
-                Dim Numero As String = cosnsecutivo.GetConsecutivo(9)
+                Dim consecutivo As New CapaNegocio.Consecutivos
+                Dim Numero As String = consecutivo.GetConsecutivo(9)
                 With salidaEspecial
                     .Numero = Numero
                     .Mes = Mes
@@ -294,12 +294,12 @@ Public Class GMADMINISTRATIVOWS
                 Return 1
             Else
                 Diferencia = Cantidad - ExistenciaSistema
-                Dim entredaEspecial As New CapaNegocio.EntradasEspeciales
+                Dim entradaEspecial As New CapaNegocio.EntradasEspeciales
                 Dim DetallesEnt As New CapaNegocio.DetallesEntradasEspeciales
                 Dim movimientoEntr As New CapaNegocio.Movimientos
-                Dim cosnsecutivo As New CapaNegocio.Consecutivos
-                Dim Numero As String = cosnsecutivo.GetConsecutivo(8)
-                With entredaEspecial
+                Dim consecutivo As New CapaNegocio.Consecutivos
+                Dim Numero As String = consecutivo.GetConsecutivo(8)
+                With entradaEspecial
                     .Numero = Numero
                     .Mes = Mes
                     .Anulado = False
@@ -382,8 +382,8 @@ Public Class GMADMINISTRATIVOWS
             Dim salidaEspecial As New CapaNegocio.TrasladosBodegas
             Dim DetallesSal As New CapaNegocio.DetallesTrasladosBodegas
             Dim movimientoSalida As New CapaNegocio.Movimientos
-            Dim cosnsecutivo As New CapaNegocio.Consecutivos
-            Dim Numero As String = cosnsecutivo.GetConsecutivo(10)
+            Dim consecutivo As New CapaNegocio.Consecutivos
+            Dim Numero As String = consecutivo.GetConsecutivo(10)
             With salidaEspecial
                 .Numero = Numero
                 .Mes = mes
@@ -480,8 +480,8 @@ Public Class GMADMINISTRATIVOWS
             Dim salidaEspecial As New CapaNegocio.SalidasEspeciales
             Dim DetallesSal As New CapaNegocio.DetallesSalidasEspeciales
             Dim movimientoSalida As New CapaNegocio.Movimientos
-            Dim cosnsecutivo As New CapaNegocio.Consecutivos
-            Dim Numero As String = cosnsecutivo.GetConsecutivo(9)
+            Dim consecutivo As New CapaNegocio.Consecutivos
+            Dim Numero As String = consecutivo.GetConsecutivo(9)
             With salidaEspecial
                 .Numero = Numero
                 .Mes = mes
@@ -569,12 +569,12 @@ Public Class GMADMINISTRATIVOWS
         Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
-            Dim entredaEspecial As New CapaNegocio.EntradasEspeciales
+            Dim entradaEspecial As New CapaNegocio.EntradasEspeciales
             Dim DetallesEnt As New CapaNegocio.DetallesEntradasEspeciales
             Dim movimientoEntr As New CapaNegocio.Movimientos
-            Dim cosnsecutivo As New CapaNegocio.Consecutivos
-            Dim Numero As String = cosnsecutivo.GetConsecutivo(8)
-            With entredaEspecial
+            Dim consecutivo As New CapaNegocio.Consecutivos
+            Dim Numero As String = consecutivo.GetConsecutivo(8)
+            With entradaEspecial
                 .Numero = Numero
                 .Mes = mes
                 .Anulado = False
