@@ -379,12 +379,12 @@ Public Class GMADMINISTRATIVOWS
         Conectar.Conexion = ConfigurationManager.ConnectionStrings("GM62").ConnectionString
         Trans.Iniciar()
         Try
-            Dim salidaEspecial As New CapaNegocio.TrasladosBodegas
-            Dim DetallesSal As New CapaNegocio.DetallesTrasladosBodegas
+            Dim traslado As New CapaNegocio.TrasladosBodegas
+            Dim DetallesTraslado As New CapaNegocio.DetallesTrasladosBodegas
             Dim movimientoSalida As New CapaNegocio.Movimientos
             Dim consecutivo As New CapaNegocio.Consecutivos
             Dim Numero As String = consecutivo.GetConsecutivo(10)
-            With salidaEspecial
+            With traslado
                 .Numero = Numero
                 .Mes = mes
                 .Anulado = False
@@ -408,7 +408,7 @@ Public Class GMADMINISTRATIVOWS
                 Cantidad = Val(nodoDato.SelectSingleNode("cantidad").InnerText)
                 mes = nodoDato.SelectSingleNode("mes").InnerText
                 Dim producto As CapaNegocio.Productos
-                With DetallesSal
+                With DetallesTraslado
                     .Numero = Numero
                     .Referencia = Referencia
                     producto = New CapaNegocio.Productos
